@@ -11,7 +11,8 @@
  *
  * An opened device is a pty: Mono opens its slave (so that a FileStream takes the handle) and a
  * thread serves the master as the device. Closing the master makes a pending read fail, which is
- * done on unplugging and when the program closes its handle.
+ * done on unplugging and when the program closes its handle. Mono closes a handle only once no read
+ * holds it, so a read pending at the program's close ends with the next report or an unplugging.
  */
 #define _GNU_SOURCE
 #include <ctype.h>
@@ -114,7 +115,7 @@ static void *serve(void *arg) {
     while (*p != d) p = &(*p)->next;
     *p = d->next;
     pthread_mutex_unlock(&lock);
-    if (unplugged) { /* every later read on the handle fails; Output reports written to it are lost */
+    if (unplugged && still_open(d)) { /* every later read on the handle fails; Output reports written to it are lost */
         int gone = open("/dev/null", O_WRONLY);
         dup2(gone, d->fd);
         close(gone);
@@ -138,12 +139,12 @@ static MonoObject *call(MonoObject *target, const char *name, void **args) {
 }
 
 /* Has Mono open the pty's slave, so that its FileStream accepts the handle; returns the descriptor. */
-static intptr_t mono_open(const char *path) {
+static intptr_t mono_open(const char *path, uint32_t share) {
     MonoClass *file = mono_class_from_name(mono_get_corlib(), "System.IO", "File");
-    int mode = 3, access = 3; /* FileMode.Open, FileAccess.ReadWrite */
-    void *args[] = {mono_string_new(mono_domain_get(), path), &mode, &access};
+    int mode = 3, access = 3; /* FileMode.Open, FileAccess.ReadWrite; FileShare has the values of the share mode */
+    void *args[] = {mono_string_new(mono_domain_get(), path), &mode, &access, &share};
     MonoObject *exc = NULL;
-    MonoObject *stream = mono_runtime_invoke(method(file, "Open", 3), NULL, args, &exc);
+    MonoObject *stream = mono_runtime_invoke(method(file, "Open", 4), NULL, args, &exc);
     MonoObject *handle = exc ? NULL : call(stream, "get_SafeFileHandle", NULL);
     MonoObject *fd = handle ? call(handle, "DangerousGetHandle", NULL) : NULL;
     if (!fd) return INVALID_HANDLE;
@@ -158,7 +159,7 @@ intptr_t CreateFileA(const char *name, uint32_t access, uint32_t share, void *se
     if (!name || stat(name, &st) != 0) return INVALID_HANDLE;
     int master = posix_openpt(O_RDWR | O_NOCTTY);
     if (master < 0 || grantpt(master) != 0 || unlockpt(master) != 0) return INVALID_HANDLE;
-    intptr_t fd = mono_open(ptsname(master));
+    intptr_t fd = mono_open(ptsname(master), share);
     struct termios raw;
     if (fd == INVALID_HANDLE || tcgetattr(fd, &raw) != 0) {
         close(master);
