@@ -132,9 +132,10 @@ static MonoMethod *method(MonoClass *klass, const char *name, int params) {
     return m;
 }
 
-static MonoObject *call(MonoObject *target, const char *name, void **args) {
+/* Calls a method without parameters on target; NULL when it throws. */
+static MonoObject *call(MonoObject *target, const char *name) {
     MonoObject *exc = NULL;
-    MonoObject *result = mono_runtime_invoke(method(mono_object_get_class(target), name, 0), target, args, &exc);
+    MonoObject *result = mono_runtime_invoke(method(mono_object_get_class(target), name, 0), target, NULL, &exc);
     return exc ? NULL : result;
 }
 
@@ -145,10 +146,10 @@ static intptr_t mono_open(const char *path, uint32_t share) {
     void *args[] = {mono_string_new(mono_domain_get(), path), &mode, &access, &share};
     MonoObject *exc = NULL;
     MonoObject *stream = mono_runtime_invoke(method(file, "Open", 4), NULL, args, &exc);
-    MonoObject *handle = exc ? NULL : call(stream, "get_SafeFileHandle", NULL);
-    MonoObject *fd = handle ? call(handle, "DangerousGetHandle", NULL) : NULL;
+    MonoObject *handle = exc ? NULL : call(stream, "get_SafeFileHandle");
+    MonoObject *fd = handle ? call(handle, "DangerousGetHandle") : NULL;
     if (!fd) return INVALID_HANDLE;
-    call(handle, "SetHandleAsInvalid", NULL);
+    call(handle, "SetHandleAsInvalid");
     return *(intptr_t *)mono_object_unbox(fd);
 }
 
