@@ -74,8 +74,8 @@ Public Class JobsTests
             RunningProgram.WaitFor(Function() program.Form.lblStato.Text = "Powered")
             File.Delete(program.DeviceFile(Supply))
             Assert.Equal("Device disconnected! Restart the application...", program.CloseMessage())
-            RunningProgram.WaitFor(Function() program.Form.Visible)
-            Assert.Equal("NA", program.Form.lblStato.Text)
+            ' The tick that shows the message may have read the status just before the read failed.
+            RunningProgram.WaitFor(Function() program.Form.Visible AndAlso program.Form.lblStato.Text = "NA")
             Assert.Throws(Of Sdk.TrueException)(Sub() program.CloseMessage(3))
             program.OnForm(AddressOf program.Form.Close)
             Assert.True(program.ProgramEnded())
