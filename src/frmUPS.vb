@@ -310,6 +310,7 @@ Public Class frmUPS
             DeviceDisconnected = True
             CloseCommunications()
             tmrReadTimeout.Stop()
+            transferInProgress = False
             If String.Equals(ex.Message, "Dispositivo non connesso.") Then
                 Stato = Stati_sistema.ND
             End If
@@ -610,14 +611,14 @@ Public Class frmUPS
 
     Private Sub frmUPS_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
         ' Closing by the user only hides to the tray unless a read failure has set CloseFlag. Any
-        ' other close reason, such as Windows shutting down, tells the supply the PC is going off.
+        ' other close reason, such as Windows shutting down, tells a found supply the PC is going off.
         If e.CloseReason = CloseReason.UserClosing Then
             If Not (CloseFlag) Then
                 e.Cancel = True
                 Me.Hide()
                 NotifyIcon1.Visible = True
             End If
-        Else
+        ElseIf myDeviceDetected Then
             Send_Command(PC_OFF_CMD)
         End If
     End Sub

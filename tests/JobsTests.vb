@@ -77,6 +77,9 @@ Public Class JobsTests
             ' The tick that shows the message may have read the status just before the read failed.
             RunningProgram.WaitFor(Function() program.Form.Visible AndAlso program.Form.lblStato.Text = "NA")
             Assert.Throws(Of Sdk.TrueException)(Sub() program.CloseMessage(3))
+            ' Polling goes on, so the supply is found again when it is plugged back in.
+            program.SetDevice(Supply, "08")
+            RunningProgram.WaitFor(Function() program.Form.lblStato.Text = "Not Powered")
             program.OnForm(AddressOf program.Form.Close)
             Assert.True(program.ProgramEnded())
         End Using
@@ -109,6 +112,11 @@ Public Class JobsTests
             program.OnForm(AddressOf Application.Exit)
             Assert.True(program.ProgramEnded())
             Assert.Equal("00 16", program.Lines(Supply & ".out").Last())
+        End Using
+        ' With no supply found there is nothing to tell, and no error shows.
+        Using program As New RunningProgram()
+            program.Form.BeginInvoke(New Action(AddressOf Application.Exit))
+            Assert.True(program.ProgramEnded())
         End Using
     End Sub
 
