@@ -150,7 +150,6 @@ Public Class frmUPS
 
     Private Sub Send_Command(ByVal Command As String)
 
-        Dim InputReportArray() As Byte = Nothing
         Dim OutputReportArray() As Byte = Nothing
 
         Try
@@ -202,10 +201,8 @@ Public Class frmUPS
 
     Private Sub ExchangeInputAndOutputReports()
         Dim InputReportArray() As Byte = Nothing
-        Dim OutputReportArray() As Byte = Nothing
 
         Try
-            Dim success As Boolean = False
 
             ' ------------------------------------------------------------
             ' ReadFile and WriteFile timeouts don't work with hid.dll
@@ -219,13 +216,11 @@ Public Class frmUPS
             ' ------------------------------------------------------------
 
             If Not (hidHandle.IsInvalid) Then
-                success = False
 
                 ' Don't attempt to read an Input report if can't find an Input report.
                 If (MyHid.Capabilities.InputReportByteLength > 0) Then
 
                     Array.Resize(InputReportArray, MyHid.Capabilities.InputReportByteLength)
-                    Dim detta As IAsyncResult = Nothing
                     ' Cleared only in GetInputReportData, so polls are skipped until the callback
                     ' has run.
                     transferInProgress = True
@@ -346,7 +341,6 @@ Public Class frmUPS
         Dim myVendorID As Integer
         Dim OutputReportArray() As Byte = Nothing
         Dim Result As Boolean
-        Dim writeHandle As SafeFileHandle
 
         Try
             myDeviceDetected = False
