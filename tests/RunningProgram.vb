@@ -7,7 +7,14 @@ Public Class RunningProgram
 
     Public ReadOnly Devices As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Public ReadOnly Form As frmUPS
-    ReadOnly ui As New Thread(AddressOf GenericHid.Main)
+    ReadOnly ui As New Thread(Sub()
+                                  Try
+                                      GenericHid.Main()
+                                  Catch failure As Exception
+                                      startFailure = failure
+                                  End Try
+                              End Sub)
+    Dim startFailure As Exception
 
     ''' <param name="devices">Pairs of a device file's name and its content.</param>
     Public Sub New(ByVal ParamArray devices() As String)
@@ -24,7 +31,11 @@ Public Class RunningProgram
         GenericHid.FrmMy = Nothing
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
-        WaitFor(Function() GenericHid.FrmMy IsNot Nothing AndAlso GenericHid.FrmMy.Visible)
+        ' Mono's flag that the first show has ended: a wait for Visible alone may end mid-show, or miss
+        ' a window that a slow show lets the first poll hide at once.
+        Dim shown As FieldInfo = GetType(Form).GetField("shown_raised", BindingFlags.NonPublic Or BindingFlags.Instance)
+        WaitFor(Function() Not ui.IsAlive OrElse (GenericHid.FrmMy IsNot Nothing AndAlso CBool(shown.GetValue(GenericHid.FrmMy))))
+        Assert.True(ui.IsAlive, "the program ended at its start: " & startFailure?.GetBaseException().Message)
         Form = GenericHid.FrmMy
     End Sub
 
